@@ -2,7 +2,7 @@ Imports System.Diagnostics
 
 ''' <summary>
 ''' Starts SbbWin.exe from FennotraPvxPath with the INI path, application name, user, password and an
-''' optional argument. Each value is wrapped in double quotes.
+''' optional argument. Each argument is wrapped in double quotes.
 ''' </summary>
 <ComClass(clsLauncher.ClassId, clsLauncher.InterfaceId, clsLauncher.EventsId)> _
 Public Class clsLauncher
@@ -96,7 +96,7 @@ Public Class clsLauncher
     Public Sub Launch()
 
         Dim StartInfo As New ProcessStartInfo
-        Dim FileName As String = Quote(FennotraPvxPath + "SbbWin.exe")
+        Dim FileName As String = FennotraPvxPath + "SbbWin.exe"
         ' Example result: -MN "C:\x.ini" "App" -arg "usr" "pw" "opt".
         Dim Arguments As String = "-MN " + Quote(FennotraINIPath)
         Arguments = Arguments + " " + Quote(FennotraAppName)

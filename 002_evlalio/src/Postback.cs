@@ -18,8 +18,7 @@ namespace evlalio
       if (this.postbackEnabled == true)
       {
         this.watchPath = Properties.Settings.Default.jcmLogPath;
-        // The isWatching check is meant to stop double subscription, but it is never set to true
-        // here.
+        // The isWatching check stops double subscription.
         if ((this.watchPath != "") && (!isWatching))
         {
           pbWatch.Path = this.watchPath;
@@ -34,6 +33,7 @@ namespace evlalio
           pbWatch.Renamed += new
             RenamedEventHandler(this.onRenamed);
           pbWatch.EnableRaisingEvents = true;
+          isWatching = true;
         }
       }
     }

@@ -1,0 +1,36 @@
+// Stand-in for the postback server that Postback posts to. Usage: PostbackServer.exe <port> <record file>
+// It listens on http://127.0.0.1:<port>/, asks for Basic credentials, and for each POST to
+// /jcm/postback appends the credentials sent and the three parts of the body (club id, password and
+// XML, split at {{{}}}) to the record file, then answers 200.
+using System;
+using System.IO;
+using System.Net;
+
+static class PostbackServer
+{
+  static void Main(string[] args)
+  {
+    HttpListener listener = new HttpListener();
+    listener.Prefixes.Add("http://127.0.0.1:" + args[0] + "/");
+    listener.AuthenticationSchemes = AuthenticationSchemes.Basic;
+    listener.Start();
+    while (true)
+    {
+      HttpListenerContext context = listener.GetContext();
+      if (context.Request.HttpMethod == "POST" && context.Request.Url.AbsolutePath == "/jcm/postback")
+      {
+        HttpListenerBasicIdentity identity = (HttpListenerBasicIdentity)context.User.Identity;
+        string body = new StreamReader(context.Request.InputStream).ReadToEnd();
+        string[] parts = body.Split(new[] { "{{{}}}" }, 3, StringSplitOptions.None);
+        File.AppendAllText(args[1], "user: " + identity.Name + "\npassword: " + identity.Password + "\n" +
+                                    "clubId: " + parts[0] + "\npwd: " + parts[1] + "\nxml: " + parts[2] + "\n");
+        context.Response.StatusCode = 200;
+      }
+      else
+      {
+        context.Response.StatusCode = 404;
+      }
+      context.Response.Close();
+    }
+  }
+}
