@@ -213,7 +213,9 @@ Public Class clsTCPServerM
     Private Sub CheckClientDisconnection()
         ' Any error inside the loop is skipped, so the polling thread keeps running.
         On Error Resume Next
-        While True
+        ' Resume Next can swallow the abort from StopServer (seen under Mono), so the loop also ends
+        ' once this is no longer the DisconnectionThread.
+        While DisconnectionThread Is Thread.CurrentThread
             If TotalClientsConnected > 0 Then
                 For i As Integer = 0 To (TotalClientsConnected - 1)
                     ' Poll with SelectRead returns True once the peer has closed. Combined with
