@@ -73,7 +73,6 @@ namespace System.Messaging
     {
       folder = FolderOf(path);
       MessageReadPropertyFilter = new MessagePropertyFilter();
-      Formatter = new XmlMessageFormatter();
     }
 
     public MessagePropertyFilter MessageReadPropertyFilter { get; set; }
@@ -103,10 +102,10 @@ namespace System.Messaging
     public void Send(object obj, string label)
     {
       CheckExists();
-      Message message = obj as Message ?? new Message(obj, Formatter);
+      Message message = (Message)obj;
       string name = Path.Combine(folder, DateTime.UtcNow.Ticks.ToString("D19") + "-" + Guid.NewGuid().ToString("N"));
-      new XElement("Message", new XAttribute("Label", label ?? ""), new XAttribute("SentTime", DateTime.Now),
-                   (message.Formatter ?? Formatter).Write(message.Body)).Save(name + ".tmp");
+      new XElement("Message", new XAttribute("Label", label), new XAttribute("SentTime", DateTime.Now),
+                   message.Formatter.Write(message.Body)).Save(name + ".tmp");
       File.Move(name + ".tmp", name + ".msg");
     }
 
