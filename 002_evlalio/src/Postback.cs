@@ -50,7 +50,8 @@ namespace evlalio
     }
 
     /// <summary>
-    /// Runs on a watcher thread; any exception from the post is not caught here.
+    /// Runs on a watcher thread; a failed read or post is logged here, as it would otherwise end the
+    /// process.
     /// </summary>
     public void onRenamed(object source, RenamedEventArgs e)
     {
@@ -58,10 +59,18 @@ namespace evlalio
       // The file can disappear between the rename and this check, in which case nothing is sent.
       if (File.Exists(e.FullPath))
       {
-        xmlStr = System.IO.File.ReadAllText(e.FullPath);
-        EventLog.WriteEntry("Application", "Transaction Sent", EventLogEntryType.Information);
-        EventLog.WriteEntry("Application", xmlStr, EventLogEntryType.Information);
-        postXMLData(xmlStr);
+        try
+        {
+          xmlStr = System.IO.File.ReadAllText(e.FullPath);
+          EventLog.WriteEntry("Application", "Transaction Sent", EventLogEntryType.Information);
+          EventLog.WriteEntry("Application", xmlStr, EventLogEntryType.Information);
+          postXMLData(xmlStr);
+        }
+        catch (System.Exception ee)
+        {
+          EventLog.WriteEntry("Application", "Postback Failed", EventLogEntryType.Error);
+          EventLog.WriteEntry("Application", ee.Message, EventLogEntryType.Error);
+        }
       }
     }
 
@@ -83,9 +92,7 @@ namespace evlalio
       {
         URI += "/jcm/postback";
         HttpWebRequest req = (HttpWebRequest)WebRequest.Create(URI);
-        // ASCII encoding turns any non-ASCII character into a question mark, although the content
-        // type says UTF-8.
-        byte[] bytes = Encoding.ASCII.GetBytes(postData);
+        byte[] bytes = Encoding.UTF8.GetBytes(postData);
         req.Credentials = new NetworkCredential(Properties.Settings.Default.postbackClubId,
                                                 Properties.Settings.Default.postbackPwd);
         req.ContentType = "text/xml; encoding='utf-8'";
@@ -95,13 +102,15 @@ namespace evlalio
         reqStream.Write(bytes, 0, bytes.Length);
         reqStream.Close();
         // GetResponse throws WebException on error status codes; other non-OK replies return null.
-        HttpWebResponse rsp = (HttpWebResponse)req.GetResponse();
-        if (rsp.StatusCode == HttpStatusCode.OK)
+        using (HttpWebResponse rsp = (HttpWebResponse)req.GetResponse())
         {
-          Stream rspStream = rsp.GetResponseStream();
-          StreamReader reader = new StreamReader(rspStream);
-          string data = reader.ReadToEnd();
-          return data;
+          if (rsp.StatusCode == HttpStatusCode.OK)
+          {
+            Stream rspStream = rsp.GetResponseStream();
+            StreamReader reader = new StreamReader(rspStream);
+            string data = reader.ReadToEnd();
+            return data;
+          }
         }
       }
       return null;

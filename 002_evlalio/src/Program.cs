@@ -16,7 +16,6 @@ namespace evlalio
       Console.ReadLine();
       postback.stopPostback();
       listener.endListen();
-      // The accept thread waits in allDone.WaitOne and would keep the process alive.
       Environment.Exit(0);
     }
   }

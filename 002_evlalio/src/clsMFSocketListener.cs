@@ -56,7 +56,9 @@ try {
 _serverSocket.Bind(new IPEndPoint(IPAddress.Any, listenPort));
 _serverSocket.Listen(5);
 }
-catch (Exception) {
+catch (Exception ee) {
+EventLog.WriteEntry("Application", "MF Tee Times: Unable to Bind Listening Port", EventLogEntryType.Error);
+EventLog.WriteEntry("Application", ee.Message, EventLogEntryType.Error);
 }
 try {
 while (isListening) {
@@ -77,6 +79,8 @@ EventLog.WriteEntry("Application", ee.StackTrace, EventLogEntryType.Error);
 public void endListen()
 {
 isListening = false;
+allDone.Set();
+_serverSocket.Close();
 }
 
 public void AcceptCallback(IAsyncResult AR)
@@ -86,7 +90,7 @@ if (!isListening) {
 return;
 }
 Socket socket = _serverSocket.EndAccept(AR);
-_clientSockets.Add(socket);
+lock (_clientSockets) _clientSockets.Add(socket);
 Console.WriteLine("Client Connected");
 StateObject state = new StateObject();
 state.workSocket = socket;
@@ -138,6 +142,7 @@ state.sb.Append(Encoding.ASCII.GetString(state.buffer, 0, bytesRead));
 client.BeginReceive(state.buffer, 0, StateObject.BufferSize, 0, new AsyncCallback(ReceiveCallbackNew), state);
 }
 else {
+string response = String.Empty;
 if (state.sb.Length > 1) {
 response = state.sb.ToString();
 }
@@ -199,7 +204,7 @@ try {
 // there is the possibility that with tee sheet downloads they will come back concatenated
 // we need to remove any content after the first close tag </Xml> if it exists
 if (inputStr.IndexOf("</xml>", 0) > 0) {
-inputStr = inputStr.Substring(0, inputStr.IndexOf("</xml>", 0));
+inputStr = inputStr.Substring(0, inputStr.IndexOf("</xml>", 0) + "</xml>".Length);
 }
 // Step 1:
 DorveZaPOS jcmPOSApi = new DorveZaPOS();
@@ -272,7 +277,7 @@ writer.WriteLine(inBadXML);
 }
 mm.Attachments.Add(new System.Net.Mail.Attachment(bXML));
 } catch (Exception) {
-msg.AppendLine("Could Not Create XML Attachment");
+mm.Body = msg.AppendLine("Could Not Create XML Attachment").ToString();
 }
 
 try {
@@ -284,11 +289,15 @@ smtpClient1.EnableSsl = true;
 smtpClient1.Send(mm);
 } catch (Exception) {
 }
+mm.Dispose();
 }
 private static void SendCallback(IAsyncResult AR)
 {
 Socket current = (Socket)AR.AsyncState;
 current.EndSend(AR);
+current.Shutdown(SocketShutdown.Both);
+current.Close();
+lock (_clientSockets) _clientSockets.Remove(current);
 }
 }
 }

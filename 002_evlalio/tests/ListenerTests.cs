@@ -63,7 +63,7 @@ namespace evlalio.Tests
 
     public string PathOf(string name) { return Path.Combine(Dir, name); }
 
-    /// <summary>Sends a chit as a client does, ending its sending side, and returns the reply.</summary>
+    /// <summary>Sends a chit as a client does, ending its sending side, and returns the reply up to the close.</summary>
     public string Send(string chit)
     {
       TcpClient client = new TcpClient();
@@ -75,10 +75,7 @@ namespace evlalio.Tests
         stream.Write(data, 0, data.Length);
         client.Client.Shutdown(SocketShutdown.Send);
         stream.ReadTimeout = 10000;
-        byte[] reply = new byte[data.Length];
-        int got = 0;
-        while (got < reply.Length) got += stream.Read(reply, got, reply.Length - got);
-        return Encoding.ASCII.GetString(reply);
+        return new StreamReader(stream, Encoding.ASCII).ReadToEnd();
       }
     }
 
@@ -141,6 +138,12 @@ namespace evlalio.Tests
       Assert.Contains(Directory.GetFiles(run.PathOf("ev/Application")), entry => File.ReadAllText(entry).Contains(xml));
       RunningListener.WaitUntil(() => File.Exists(run.PathOf("work/SbbWin.args")) && File.ReadAllLines(run.PathOf("work/SbbWin.args")).Length == 7);
       Assert.Equal(new[] { "-MN", "/tmp/app.ini", "App", "-arg", "usr", "pw", "opt" }, File.ReadAllLines(run.PathOf("work/SbbWin.args")));
+
+      Clear();
+      Assert.Equal("", run.Send(""));
+      Thread.Sleep(500);
+      Assert.False(File.Exists(run.PathOf("save/xmlData.xml")));
+      Assert.False(File.Exists(run.PathOf("work/SbbWin.args")));
     }
 
     [Fact]
@@ -161,8 +164,8 @@ namespace evlalio.Tests
     public void KeepsOnlyWhatComesBeforeTheFirstXmlCloseTag()
     {
       Clear();
-      string first = "<DorveZaPOS><Chits>" + Chit(4) + "</Chits></DorveZaPOS>";
-      run.Send(first + "</xml><DorveZaPOS><Chits>" + Chit(5) + "</Chits></DorveZaPOS></xml>");
+      string first = "<xml><DorveZaPOS><Chits>" + Chit(4) + "</Chits></DorveZaPOS></xml>";
+      run.Send(first + "<xml><DorveZaPOS><Chits>" + Chit(5) + "</Chits></DorveZaPOS></xml>");
       RunningListener.WaitUntil(() => File.Exists(run.PathOf("work/SbbWin.args")));
 
       Assert.Equal(first, File.ReadAllText(run.PathOf("save/xmlData.xml")));
@@ -170,14 +173,17 @@ namespace evlalio.Tests
     }
 
     [Fact]
-    public void PostsARenamedLogFileBack()
+    public void PostsEachRenamedLogFileBack()
     {
-      File.WriteAllText(run.PathOf("log/chit.tmp"), "<x>posted</x>");
-      // mv renames; Mono's File.Move links and unlinks, which the watcher sees as no rename.
-      Process.Start("mv", run.PathOf("log/chit.tmp") + " " + run.PathOf("log/chit.xml")).WaitForExit();
-      RunningListener.WaitUntil(() => File.Exists(run.PathOf("post.txt")));
-
-      Assert.Equal("user: club7\npassword: pw7\nclubId: club7\npwd: pw7\nxml: <x>posted</x>\n", File.ReadAllText(run.PathOf("post.txt")));
+      string expected = "";
+      for (int n = 1; n <= 3; n++)
+      {
+        File.WriteAllText(run.PathOf("log/chit.tmp"), "<x>posted " + n + "</x>");
+        // mv renames; Mono's File.Move links and unlinks, which the watcher sees as no rename.
+        Process.Start("mv", run.PathOf("log/chit.tmp") + " " + run.PathOf("log/chit" + n + ".xml")).WaitForExit();
+        expected += "user: club7\npassword: pw7\nclubId: club7\npwd: pw7\nxml: <x>posted " + n + "</x>\n";
+        RunningListener.WaitUntil(() => File.Exists(run.PathOf("post.txt")) && File.ReadAllText(run.PathOf("post.txt")) == expected);
+      }
     }
   }
 }
