@@ -7,15 +7,16 @@ Imports System.Net
 
 Public Module Functions
     ''' <summary>
-    ''' Returns the index of the first host address that is not IPv6 link-local and has the dotted
-    ''' IPv4 form. Returns 0 when none matches.
+    ''' Returns the index of the first address of HostName (the local host when none is given) that
+    ''' is not IPv6 link-local and has the dotted IPv4 form. Returns 0 when none matches.
     ''' </summary>
-    Public Function GetIPIndex() As Integer
+    Public Function GetIPIndex(Optional ByVal HostName As String = Nothing) As Integer
         Dim i As Integer = 0
+        If HostName = Nothing Then HostName = System.Net.Dns.GetHostName()
 
-        For j As Integer = 0 To Net.Dns.GetHostEntry(System.Net.Dns.GetHostName()).AddressList.Length - 1
-            If Net.Dns.GetHostEntry(System.Net.Dns.GetHostName()).AddressList(j).IsIPv6LinkLocal = False And _
-               IsValidIP(Net.Dns.GetHostEntry(System.Net.Dns.GetHostName()).AddressList(j).ToString) = True Then
+        For j As Integer = 0 To Net.Dns.GetHostEntry(HostName).AddressList.Length - 1
+            If Net.Dns.GetHostEntry(HostName).AddressList(j).IsIPv6LinkLocal = False And _
+               IsValidIP(Net.Dns.GetHostEntry(HostName).AddressList(j).ToString) = True Then
                 i = j
                 Exit For
             End If

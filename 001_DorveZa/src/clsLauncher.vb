@@ -144,8 +144,10 @@ Public Class clsLauncher
     Private Function Quote(ByVal s As String) As String
         ' An empty string or Nothing both become "".
         If s = Nothing Then s = String.Empty
-        ' Embedded double quotes are removed rather than escaped, so ab"c becomes "abc".
-        Dim CmdLineArg As String = """" & s.Replace("""", "") & """"
+        ' Embedded double quotes are removed rather than escaped, so ab"c becomes "abc". Trailing
+        ' backslashes are doubled, so the closing quote is not read as escaped.
+        s = s.Replace("""", "")
+        Dim CmdLineArg As String = """" & s & s.Substring(s.TrimEnd("\"c).Length) & """"
         Return CmdLineArg
     End Function
 

@@ -109,6 +109,7 @@ Public Class clsMSMQ
 
     Public Sub StartListening()
         If MSMQ IsNot Nothing Then
+            IsStopped = False
             MSMQ.BeginReceive()
         End If
     End Sub

@@ -63,7 +63,7 @@ Public Class clsTCPClient
         Set(ByVal Value As Boolean)
             m_IsNotify = Value
             ' Setting True starts nothing here. The thread is started only by a later Connect.
-            If Not Value AndAlso NotifyThread IsNot Nothing AndAlso NotifyThread.ThreadState = Threading.ThreadState.Running Then
+            If Not Value AndAlso NotifyThread IsNot Nothing AndAlso NotifyThread.IsAlive Then
                 NotifyThread.Abort()
             End If
         End Set
@@ -84,7 +84,7 @@ Public Class clsTCPClient
         Try
             ' IPAddress is resolved through DNS. IPPort is converted implicitly to Integer, so
             ' non-numeric text throws, and that is wrapped below.
-            Dim serverEndpoint As New IPEndPoint(Dns.GetHostEntry(IPAddress).AddressList(GetIPIndex), IPPort)
+            Dim serverEndpoint As New IPEndPoint(Dns.GetHostEntry(IPAddress).AddressList(GetIPIndex(IPAddress)), IPPort)
             oClient.Connect(serverEndpoint)
             oStream = oClient.GetStream
             m_IsConnected = True

@@ -71,11 +71,11 @@ Public Class clsTCPServer
         End Get
         Set(ByVal value As Boolean)
             m_IsNotify = value
-            ' Turning notification off aborts a running notify thread at once. Turning it on only
+            ' Turning notification off aborts a live notify thread at once, also while it sleeps. Turning it on only
             ' takes effect for the next client accepted.
             If value = False Then
                 If NotifyThread IsNot Nothing Then
-                    If NotifyThread.ThreadState = ThreadState.Running Then NotifyThread.Abort()
+                    If NotifyThread.IsAlive Then NotifyThread.Abort()
                 End If
             End If
         End Set
@@ -98,8 +98,10 @@ Public Class clsTCPServer
         If Listener Is Nothing Then
             ' The listener is built only once and StopServer never clears it, so later changes to
             ' IPAddress or IPPort do not reach a restart. CInt throws when IPPort is not numeric.
-            Listener = New TcpListener(System.Net.Dns.GetHostEntry(IPAddress).AddressList(DorveZa.GetIPIndex), CInt(IPPort))
+            Listener = New TcpListener(System.Net.Dns.GetHostEntry(IPAddress).AddressList(DorveZa.GetIPIndex(IPAddress)), CInt(IPPort))
         End If
+        ' Started here so that a busy port reaches the caller; the server thread's Start then does nothing.
+        Listener.Start()
 
         ServerThread = New Thread(AddressOf StartAcceptingClient)
         With ServerThread
@@ -116,8 +118,8 @@ Public Class clsTCPServer
             Listener.Stop()
 
             If NotifyThread IsNot Nothing Then
-                ' The client is only disconnected here when a notify thread exists; otherwise it
-                ' is just dereferenced below.
+                ' The client is disconnected here when a notify thread exists; otherwise it is
+                ' closed below.
                 oClient.Client.Disconnect(False)
                 oClient.Close()
                 NotifyThread.Abort()
@@ -127,6 +129,7 @@ Public Class clsTCPServer
             ServerThread.Abort()
             ServerThread = Nothing
             m_IsConnected = False
+            If oClient IsNot Nothing Then oClient.Close()
             oClient = Nothing
         End If
     End Sub
@@ -164,8 +167,10 @@ Public Class clsTCPServer
 
             Do
                 ' Each accepted client replaces oClient and oStream, so only the latest connection
-                ' is served.
-                oClient = Listener.AcceptTcpClient()
+                ' is served; the previous one is closed.
+                Dim NewClient As TcpClient = Listener.AcceptTcpClient()
+                If oClient IsNot Nothing Then oClient.Close()
+                oClient = NewClient
                 oStream = oClient.GetStream()
                 m_IsConnected = True
                 RaiseEvent Connected()

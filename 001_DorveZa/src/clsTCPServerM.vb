@@ -89,8 +89,10 @@ Public Class clsTCPServerM
         Try
             Cnt = 0
             If Listener Is Nothing Then
-                Listener = New TcpListener(System.Net.Dns.GetHostEntry(IPAddress).AddressList(DorveZa.GetIPIndex), IPPort)
+                Listener = New TcpListener(System.Net.Dns.GetHostEntry(IPAddress).AddressList(DorveZa.GetIPIndex(IPAddress)), IPPort)
             End If
+            ' Started here so that a busy port reaches the caller; the server thread's Start then does nothing.
+            Listener.Start()
 
             ServerThread = New Thread(AddressOf StartAcceptingClient)
             With ServerThread
@@ -190,7 +192,9 @@ Public Class clsTCPServerM
                 ' The clsTheClient constructor starts the notify thread and passes the new
                 ' instance as its argument.
                 cIT = New clsTheClient(Cnt, objClient, New Thread(AddressOf CheckIncomingMessage))
-                TheClients.Add(cIT)
+                SyncLock TheClients
+                    TheClients.Add(cIT)
+                End SyncLock
                 ' The client is already in TheClients when this fires, so handlers can use the ID
                 ' with SendMsg at once.
                 RaiseEvent ClientConnected(Cnt)
@@ -216,26 +220,29 @@ Public Class clsTCPServerM
         ' Resume Next can swallow the abort from StopServer (seen under Mono), so the loop also ends
         ' once this is no longer the DisconnectionThread.
         While DisconnectionThread Is Thread.CurrentThread
-            If TotalClientsConnected > 0 Then
-                For i As Integer = 0 To (TotalClientsConnected - 1)
-                    ' Poll with SelectRead returns True once the peer has closed. Combined with
-                    ' Available = 0, that means readable with nothing to read. The poll waits 10
-                    ' microseconds.
-                    If TheClients(i).TcpClientInfo.Client.Poll(10, SelectMode.SelectRead) And TheClients(i).TcpClientInfo.Client.Available = 0 Then
-                        Dim CID As Integer = TheClients(i).ClientID
-                        TheClients(i).NotifyThread.Abort()
-                        TheClients(i).NotifyThread = Nothing
-                        TheClients(i).TcpClientInfo = Nothing
-                        TheClients(i) = Nothing
-                        TheClients.RemoveAt(i)
-                        RaiseEvent ClientDisconnected(CID)
-                        ' RemoveAt shifts the later indexes, so only one client is removed per
-                        ' pass. Any others are found on later passes, 500 ms apart.
-                        Exit For
-                    End If
-                Next
+            SyncLock TheClients
+                If TotalClientsConnected > 0 Then
+                    For i As Integer = 0 To (TotalClientsConnected - 1)
+                        ' Poll with SelectRead returns True once the peer has closed. Combined with
+                        ' Available = 0, that means readable with nothing to read. The poll waits 10
+                        ' microseconds.
+                        If TheClients(i).TcpClientInfo.Client.Poll(10, SelectMode.SelectRead) And TheClients(i).TcpClientInfo.Client.Available = 0 Then
+                            Dim CID As Integer = TheClients(i).ClientID
+                            TheClients(i).NotifyThread.Abort()
+                            TheClients(i).NotifyThread = Nothing
+                            TheClients(i).TcpClientInfo.Close()
+                            TheClients(i).TcpClientInfo = Nothing
+                            TheClients(i) = Nothing
+                            TheClients.RemoveAt(i)
+                            RaiseEvent ClientDisconnected(CID)
+                            ' RemoveAt shifts the later indexes, so only one client is removed per
+                            ' pass. Any others are found on later passes, 500 ms apart.
+                            Exit For
+                        End If
+                    Next
 
-            End If
+                End If
+            End SyncLock
 
             Thread.Sleep(500)
         End While
@@ -248,12 +255,14 @@ Public Class clsTCPServerM
     Private Function GetTheClientByID(ByVal ClientID As Integer) As clsTheClient
         Dim cIT As clsTheClient = Nothing
 
-        For Each oItem As clsTheClient In TheClients
-            If oItem.ClientID = ClientID Then
-                cIT = oItem
-                Exit For
-            End If
-        Next
+        SyncLock TheClients
+            For Each oItem As clsTheClient In TheClients
+                If oItem.ClientID = ClientID Then
+                    cIT = oItem
+                    Exit For
+                End If
+            Next
+        End SyncLock
 
         Return cIT
     End Function

@@ -25,6 +25,11 @@ Public Class MsmqTests
         Queue.SendMsg("third", "three")
         Thread.Sleep(300)
         Assert.Equal(2, Got.Count)
+
+        Queue.StartListening()
+        WaitUntil(Function() Got.Count = 3)
+        Queue.StopListening()
+        Assert.Equal("third=three", Got(2))
     End Sub
 
     <Fact>

@@ -20,6 +20,13 @@ Public Class TcpTests
         WaitUntil(Function() ServerGot = "ping")
         Server.SendMsg("pong")
         WaitUntil(Function() ClientGot = "pong")
+        Server.IsNotify = False
+        Client.IsNotify = False
+        Client.SendMsg("unheard")
+        Server.SendMsg("unheard")
+        Thread.Sleep(700)
+        Assert.Equal("ping", ServerGot)
+        Assert.Equal("pong", ClientGot)
 
         Server.StopServer()
         Client.Disconnect()
@@ -68,6 +75,19 @@ Public Class TcpTests
         WaitUntil(Function() Left.Count = 2)
         Server.StopServer()
         Assert.False(Server.ServerStarted)
+    End Sub
+
+    <Fact>
+    Public Sub StartServerOnABusyPortThrows()
+        Dim Port As Integer = FreePort()
+        Dim Busy As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, Port)
+        Busy.Start()
+        Dim Server As New clsTCPServer With {.IPAddress = "127.0.0.1", .IPPort = Port.ToString}
+        Assert.Throws(Of Net.Sockets.SocketException)(Sub() Server.StartServer())
+        Dim ServerM As New clsTCPServerM(Port, "127.0.0.1")
+        Assert.Throws(Of ApplicationException)(Sub() ServerM.StartServer())
+        Assert.False(ServerM.ServerStarted)
+        Busy.Stop()
     End Sub
 
     <Fact>
