@@ -71,8 +71,8 @@ Public Class clsTCPServer
         End Get
         Set(ByVal value As Boolean)
             m_IsNotify = value
-            ' Turning notification off aborts a live notify thread at once, also while it sleeps. Turning it on only
-            ' takes effect for the next client accepted.
+            ' Turning notification off aborts a live notify thread at once, also while it sleeps.
+            ' Turning it on only takes effect for the next client accepted.
             If value = False Then
                 If NotifyThread IsNot Nothing Then
                     If NotifyThread.IsAlive Then NotifyThread.Abort()
@@ -100,7 +100,8 @@ Public Class clsTCPServer
             ' IPAddress or IPPort do not reach a restart. CInt throws when IPPort is not numeric.
             Listener = New TcpListener(System.Net.Dns.GetHostEntry(IPAddress).AddressList(DorveZa.GetIPIndex(IPAddress)), CInt(IPPort))
         End If
-        ' Started here so that a busy port reaches the caller; the server thread's Start then does nothing.
+        ' Started here so that a busy port reaches the caller; the server thread's Start then does
+        ' nothing.
         Listener.Start()
 
         ServerThread = New Thread(AddressOf StartAcceptingClient)

@@ -91,7 +91,8 @@ Public Class clsTCPServerM
             If Listener Is Nothing Then
                 Listener = New TcpListener(System.Net.Dns.GetHostEntry(IPAddress).AddressList(DorveZa.GetIPIndex(IPAddress)), IPPort)
             End If
-            ' Started here so that a busy port reaches the caller; the server thread's Start then does nothing.
+            ' Started here so that a busy port reaches the caller; the server thread's Start then
+            ' does nothing.
             Listener.Start()
 
             ServerThread = New Thread(AddressOf StartAcceptingClient)

@@ -32,7 +32,6 @@ private static ManualResetEvent allDone = new ManualResetEvent(false);
 private static ManualResetEvent connectDone = new ManualResetEvent(false);
 private static ManualResetEvent sendDone = new ManualResetEvent(false);
 private static ManualResetEvent receiveDone = new ManualResetEvent(false);
-private static String response = String.Empty;
 public bool isListening;
 private int listenPort;
 public void start()
