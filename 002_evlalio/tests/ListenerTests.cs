@@ -50,6 +50,8 @@ namespace evlalio.Tests
       start.EnvironmentVariables["MONO_IOMAP"] = "all";
       start.EnvironmentVariables["MONO_EVENTLOG_TYPE"] = "local:" + Path.Combine(Dir, "ev");
       listener = Process.Start(start);
+      // An empty send is answered once the listener is up; the watcher starts with it.
+      Send("");
     }
 
     public static int FreePort()

@@ -5,6 +5,7 @@
 using System;
 using System.IO;
 using System.Net;
+using System.Text;
 
 static class PostbackServer
 {
@@ -12,17 +13,23 @@ static class PostbackServer
   {
     HttpListener listener = new HttpListener();
     listener.Prefixes.Add("http://127.0.0.1:" + args[0] + "/");
-    listener.AuthenticationSchemes = AuthenticationSchemes.Basic;
     listener.Start();
     while (true)
     {
       HttpListenerContext context = listener.GetContext();
-      if (context.Request.HttpMethod == "POST" && context.Request.Url.AbsolutePath == "/jcm/postback")
+      string body = new StreamReader(context.Request.InputStream).ReadToEnd();
+      string authorization = context.Request.Headers["Authorization"];
+      if (authorization == null || !authorization.StartsWith("Basic "))
       {
-        HttpListenerBasicIdentity identity = (HttpListenerBasicIdentity)context.User.Identity;
-        string body = new StreamReader(context.Request.InputStream).ReadToEnd();
+        // The challenge is made here: Mono's own Basic scheme now and then drops the request after it.
+        context.Response.StatusCode = 401;
+        context.Response.AddHeader("WWW-Authenticate", "Basic realm=\"postback\"");
+      }
+      else if (context.Request.HttpMethod == "POST" && context.Request.Url.AbsolutePath == "/jcm/postback")
+      {
+        string[] identity = Encoding.UTF8.GetString(Convert.FromBase64String(authorization.Substring(6))).Split(new[] { ':' }, 2);
         string[] parts = body.Split(new[] { "{{{}}}" }, 3, StringSplitOptions.None);
-        File.AppendAllText(args[1], "user: " + identity.Name + "\npassword: " + identity.Password + "\n" +
+        File.AppendAllText(args[1], "user: " + identity[0] + "\npassword: " + identity[1] + "\n" +
                                     "clubId: " + parts[0] + "\npwd: " + parts[1] + "\nxml: " + parts[2] + "\n");
         context.Response.StatusCode = 200;
       }
