@@ -25,7 +25,7 @@ public StringBuilder sb = new StringBuilder();
 
 internal class SocketListener
 {
-private static byte[] _buffer = new byte[65536];
+private static byte[] _buffer = new byte[StateObject.BufferSize];
 private static List<Socket> _clientSockets = new List<Socket>();
 private static Socket _serverSocket = new Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp);
 private static ManualResetEvent allDone = new ManualResetEvent(false);
@@ -50,7 +50,7 @@ EventLog.WriteEntry("Application", ee.StackTrace, EventLogEntryType.Error);
 public void initListen()
 {
 isListening = true;
-listenPort = int.Parse(Properties.Settings.Default.jcmPort.ToString());
+listenPort = Properties.Settings.Default.jcmPort;
 try {
 _serverSocket.Bind(new IPEndPoint(IPAddress.Any, listenPort));
 _serverSocket.Listen(5);
@@ -174,7 +174,7 @@ return;
 
 string xmlFilePath = Properties.Settings.Default.localSavePath + @"\xmlData.xml";
 EventLog.WriteEntry("Application", "Processing Transaction", EventLogEntryType.Information);
-string inputStr3 = inputStr;
+string originalInputStr = inputStr;
 
 if (inputStr.Length > 30000) {
 bool myContinue = true;
@@ -205,7 +205,6 @@ try {
 if (inputStr.IndexOf("</xml>", 0) > 0) {
 inputStr = inputStr.Substring(0, inputStr.IndexOf("</xml>", 0) + "</xml>".Length);
 }
-// Step 1:
 DorveZaPOS jcmPOSApi = new DorveZaPOS();
 jcmPOSApi.ReadXml(inputStr);
 jcmPOSApi.LogProcessOutput();
@@ -225,14 +224,13 @@ try {
 EventLog.WriteEntry("Application", "MF TeeTimes: Incomplete XML", EventLogEntryType.Error);
 EventLog.WriteEntry("Application", inputStr, EventLogEntryType.Error);
 isFileValid = false;
-EmailPelnoNo(inputStr3);
+EmailPelnoNo(originalInputStr);
 DorveZaPOS jcmPOSApi = new DorveZaPOS();
 jcmPOSApi.LogChitDataFailure();
 }
 catch (Exception) {
 }
 }
-// Step 5:
 if (isFileValid) {
 System.IO.File.WriteAllText(xmlFilePath, inputStr);
 // time to launch the application
