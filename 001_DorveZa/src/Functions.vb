@@ -26,14 +26,14 @@ Public Module Functions
     End Function
 
     Private Function IsValidIP(ByVal IP As String) As Boolean
-        Dim Temp1 As Integer = 0
-        Dim Temp2 As String
+        Dim DotCount As Integer = 0
+        Dim IPWithoutDots As String
         For Each chr As Char In IP
-            If CStr(chr) = "." Then Temp1 = Temp1 + 1
+            If chr = "."c Then DotCount = DotCount + 1
         Next
-        If Temp1 = 3 Then
-            Temp2 = IP.Replace(".", "")
-            If IsNumeric(Temp2) Then
+        If DotCount = 3 Then
+            IPWithoutDots = IP.Replace(".", "")
+            If IsNumeric(IPWithoutDots) Then
                 IsValidIP = True
             Else
                 IsValidIP = False

@@ -147,8 +147,7 @@ Public Class clsLauncher
         ' Embedded double quotes are removed rather than escaped, so ab"c becomes "abc". Trailing
         ' backslashes are doubled, so the closing quote is not read as escaped.
         s = s.Replace("""", "")
-        Dim CmdLineArg As String = """" & s & s.Substring(s.TrimEnd("\"c).Length) & """"
-        Return CmdLineArg
+        Return """" & s & s.Substring(s.TrimEnd("\"c).Length) & """"
     End Function
 
 End Class
