@@ -8,7 +8,6 @@ Module Example
         Dim ClientID As Integer = 0
         AddHandler Server.ClientConnected, Sub(ID) ClientID = ID
         Server.StartServer()
-        Thread.Sleep(500)
         Dim Client As New clsTCPClient With {.IPAddress = "127.0.0.1", .IPPort = "5050"}
         Client.Connect()
         Client.SendMsg("Hello from the client")

@@ -14,7 +14,7 @@ Public Class TcpTests
         AddHandler Client.Notify, Sub() ClientGot &= Client.ReceiveMsg()
 
         Server.StartServer()
-        ConnectWhenListening(Client)
+        Client.Connect()
         WaitUntil(Function() IsConnected)
         Client.SendMsg("ping")
         WaitUntil(Function() ServerGot = "ping")
@@ -45,7 +45,7 @@ Public Class TcpTests
         Server.StartServer()
         Dim First As New clsTCPClient With {.IPAddress = "127.0.0.1", .IPPort = Server.IPPort.ToString}
         Dim Second As New clsTCPClient With {.IPAddress = "127.0.0.1", .IPPort = Server.IPPort.ToString}
-        ConnectWhenListening(First)
+        First.Connect()
         WaitUntil(Function() Connected.Count = 1)
         Second.Connect()
         WaitUntil(Function() Connected.Count = 2)

@@ -14,21 +14,6 @@ Friend Module TestSupport
         End While
     End Sub
 
-    ''' <summary>
-    ''' Connects once the server thread listens; StartServer starts listening on its own thread.
-    ''' </summary>
-    Friend Sub ConnectWhenListening(ByVal Client As DorveZa.clsTCPClient)
-        For Attempt As Integer = 1 To 50
-            Try
-                Client.Connect()
-                Return
-            Catch ex As ApplicationException
-                Thread.Sleep(100)
-            End Try
-        Next
-        Client.Connect()
-    End Sub
-
     Friend Function StubsFolder() As String
         Dim Folder As String = AppDomain.CurrentDomain.BaseDirectory
         While Not Directory.Exists(Path.Combine(Folder, "stubs"))
